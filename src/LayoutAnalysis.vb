@@ -161,18 +161,19 @@ Public Class LayoutAnalysis
     End Function
 
     Public Shared Function GetLayoutAnalysis(DD As DataDictionary, CoreLay As CoreLayout, HereFilters As ClientFilters, ATOtuners As List(Of Integer), TargetBlock As Block) As LayoutBlockParams
-        ' The block goes to GetSem as ThisBlock. Only a Nothing block yields the layout-wide
-        ' Guid.Empty entry, and a layout with no blocks yields Nothing.
-        Dim tmpOneBlockSem As Dictionary(Of Guid, LayoutBlockParams) = GetSem(DD, CoreLay, HereFilters, ATOtuners, TargetBlock)
+        ' The block goes to GetSem as its data-flow TargetBlock, with ThisBlock Nothing, so the
+        ' layout-wide Guid.Empty entry is made. GetSem yields Nothing for a layout with no blocks.
+        Dim tmpOneBlockSem As Dictionary(Of Guid, LayoutBlockParams) = GetSem(DD, CoreLay, HereFilters, ATOtuners, Nothing, TargetBlock)
         Return tmpOneBlockSem(Guid.Empty)
     End Function
 
     ''' <summary>
-    ''' Keyed by block ID, plus Guid.Empty for the layout summary when the block is Nothing.
-    ''' Nothing when the layout has no blocks.
+    ''' Keyed by block ID, plus Guid.Empty for the layout summary. A TargetBlock, when given,
+    ''' is the data-flow target whose chosen version gives the layout entities. Nothing when
+    ''' the layout has no blocks.
     ''' </summary>
     Public Shared Function GetLayoutAnalysisAll(DD As DataDictionary, CoreLay As CoreLayout, HereFilters As ClientFilters, ATOtuners As List(Of Integer), TargetBlock As Block) As Dictionary(Of Guid, LayoutBlockParams)
-        Dim tmpAllBlockSem As Dictionary(Of Guid, LayoutBlockParams) = GetSem(DD, CoreLay, HereFilters, ATOtuners, TargetBlock)
+        Dim tmpAllBlockSem As Dictionary(Of Guid, LayoutBlockParams) = GetSem(DD, CoreLay, HereFilters, ATOtuners, Nothing, TargetBlock)
         Return tmpAllBlockSem
     End Function
 
