@@ -141,10 +141,8 @@ Namespace Global.BoardSharedStructures
 
         Default Public ReadOnly Property Item(EntityIdx As Integer) As Long
             Get
-                If data.ContainsKey(EntityIdx) Then
-                    Return data(EntityIdx)
-                End If
-                Return 0
+                ' 0 for an entity with no count.
+                Return data.GetValueOrDefault(EntityIdx)
             End Get
         End Property
     End Class
