@@ -162,8 +162,11 @@ Public Class LayoutAnalysis
 
     Public Shared Function GetLayoutAnalysis(DD As DataDictionary, CoreLay As CoreLayout, HereFilters As ClientFilters, ATOtuners As List(Of Integer), TargetBlock As Block) As LayoutBlockParams
         ' The block goes to GetSem as its data-flow TargetBlock, with ThisBlock Nothing, so the
-        ' layout-wide Guid.Empty entry is made. GetSem yields Nothing for a layout with no blocks.
+        ' layout-wide Guid.Empty entry is made. Nothing for a layout with no blocks.
         Dim tmpOneBlockSem As Dictionary(Of Guid, LayoutBlockParams) = GetSem(DD, CoreLay, HereFilters, ATOtuners, Nothing, TargetBlock)
+        If IsNothing(tmpOneBlockSem) Then
+            Return Nothing
+        End If
         Return tmpOneBlockSem(Guid.Empty)
     End Function
 

@@ -223,6 +223,7 @@ Public Class LayoutAnalysisTests
         Dim Lay = NewLayout(Month)
         Dim Plain As New Block
         Assert.Null(LayoutAnalysis.GetLayoutAnalysisAll(DD, Lay, NoFilters, Nothing, Nothing))
+        Assert.Null(LayoutAnalysis.GetLayoutAnalysis(DD, Lay, NoFilters, Nothing, Nothing))
         Assert.Null(LayoutAnalysis.GetLayoutAnalysisBlock(DD, Lay, NoFilters, Nothing, Plain))
         Lay.Blocks.Add(Plain.ID, Plain)
         Assert.Null(LayoutAnalysis.GetLayoutAnalysisBlock(DD, Lay, NoFilters, Nothing, Plain))
