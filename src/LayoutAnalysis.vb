@@ -730,17 +730,17 @@ Public Class LayoutAnalysis
                         ' O li fai includere lì dentro, oppure togline visibilità e passi dalla pagina (es. soft)
                         isLogic = ThisVer.Dimensions.Count > axLay2sua.Count
 
-                        ' The axis pass adds 64 per hit and the selection pass adds 1, so axis
-                        ' coverage outweighs selection coverage.
+                        ' The axis pass adds 64 per covered axis and the selection pass 1 per
+                        ' covered selection, so axis coverage outweighs selection coverage.
                         SemResult = SetScoreVer(DD, ThisVer, axLay2sua, EntsPagToLay, maxEntCount, False, SemCheck, isLogic, EntsChk, EntsOne)
                         ' EntsPagToSel is ByVal, so clearing it leaves the caller's list
                         ' alone. It only makes the selection pass run without page entities.
                         EntsPagToSel = Nothing
                         SemResult += SetScoreVer(DD, ThisVer, EntsSel, EntsPagToSel, maxEntCount, True, SemCheck, isLogic, EntsChk, EntsOne)
-                        ' i holds the best score so far. Versions that tie or beat it go on to
-                        ' the SizeLog test below. A higher score alone does not replace the
-                        ' chosen version; the SizeLog test must also pass.
+                        ' i holds the best score so far. A version that beats it replaces the
+                        ' chosen version; one that ties it must also pass the SizeLog test below.
                         If i = 0 Or SemResult >= i Then
+                            If SemResult > i Then bestCube = 0
                             i = SemResult
                             ' 20200920
                             If CoreLay.Blocks(BlkKey).AllowChanges Or IsDataFlowTarget Then
@@ -799,8 +799,8 @@ Public Class LayoutAnalysis
     End Function
 
     ''' <summary>
-    ''' Scores one version against an entity list: 64 per hit for axes, 1 per hit when IsSel is
-    ''' true. Matched axes are removed from EntsChk, and wIsLogic is updated through ByRef.
+    ''' Scores one version against an entity list: 64 for each list entity it covers, or 1 when
+    ''' IsSel is true. Matched axes are removed from EntsChk, and wIsLogic is updated through ByRef.
     ''' </summary>
     Private Shared Function SetScoreVer(DD As DataDictionary, Ver As CubeVersion, EntsLst As List(Of Integer), EntsPag As List(Of Integer), CubeNrd As Short, IsSel As Boolean,
                                         ByRef conta As Integer, ByRef wIsLogic As Boolean, ByRef EntsChk As List(Of Integer), EntsOne As List(Of Integer)) As Integer
@@ -875,15 +875,16 @@ Public Class LayoutAnalysis
                 ' this fearure permits client CubesVariant : use more cubes accordingly default pagination
                 IdxFnd = Ver.Dimensions(j).EntityIdx
                 ' Analysis | Analysis per blocco
+                CubeAsxIdx.Clear()
                 CubeAsxIdx.Add(IdxFnd)
                 ' question: replica is not in same tree?
                 CubeAsxIdx.Add(DD.GetEntity(IdxFnd).IdxOriginal)
                 CubeAsxIdx.Add(DD.GetEntity(IdxFnd).IdxReplicated)
 
-                ' CubeAsxIdx is never cleared. This pass revisits every dimension, original
-                ' and replicated index gathered for earlier dimensions and entities too. It
-                ' also reuses IdxFnd as the loop variable.
+                ' CubeAsxIdx holds this dimension and its original and replicated indices.
+                ' The pass reuses IdxFnd as the loop variable.
                 For Each IdxFnd In CubeAsxIdx
+                    Dim WasInCube As Boolean = IsInCube
                     ' Indices of 0 or below mean no original or replicated entity. OrElse
                     ' skips them before any lookup. Entities with no items are skipped as
                     ' well.
@@ -929,7 +930,8 @@ Public Class LayoutAnalysis
                             Next
                         End If
 
-                        If IsInCube = True Then
+                        ' Each list entity scores once, at its first hit.
+                        If IsInCube = True AndAlso Not WasInCube Then
                             conta += 1
                             If IsSel Then
                                 lstResult += 1

@@ -148,7 +148,7 @@ Public Class LayoutAnalysisTests
     End Sub
 
     <Fact>
-    Public Sub GetLayoutAnalysisBlock_ChoosesTheSmallestOfEqualVersions()
+    Public Sub GetLayoutAnalysisBlock_ChoosesTheBestCoveringThenTheSmallestVersion()
         Dim Lay = NewLayout(Month, Product)
         Dim Blk = AddBlock(Lay, "C001")
         Dim Row = LayoutAnalysis.GetLayoutAnalysisBlock(DD, Lay, NoFilters, Nothing, Blk)
@@ -159,6 +159,14 @@ Public Class LayoutAnalysisTests
         Assert.Equal(100, Row.SizeSelected)
         Assert.Equal(82, Row.Histogram)
         Assert.Equal("DataType: Currency" & vbCrLf & "FileName: V0010002    [MDB]", Row.Message)
+        ' A smaller version that covers only Product comes first and loses.
+        DD.CubesWithVariations(0).Version.Insert(0, NewVersion(3, 0.1, Product, Customer))
+        Assert.Equal(2, LayoutAnalysis.GetLayoutAnalysisBlock(DD, Lay, NoFilters, Nothing, Blk).CubeVersion.VersionNumber)
+        ' On Year and Product, Month and Year both cover Year once, so the smallest version wins.
+        DD.CubesWithVariations(0).Version.Add(NewVersion(4, 0.9, Year, Product))
+        Lay = NewLayout(Year, Product)
+        Lay.Blocks.Add(Blk.ID, Blk)
+        Assert.Equal(4, LayoutAnalysis.GetLayoutAnalysisBlock(DD, Lay, NoFilters, Nothing, Blk).CubeVersion.VersionNumber)
     End Sub
 
     <Fact>
