@@ -385,6 +385,8 @@ Public Class LayoutAnalysis
         Dim maxEntCount As Integer = BiAxesActivePaginated.Count
 
         Dim oneBlockAnaBlockId As Guid = Guid.Empty
+        ' Each block's own axis product, as GetSemBlock wrote it to AxesSizeRecord.
+        Dim BlockSizeRecord As New Dictionary(Of Guid, Long)
 
         ' non faccio le analisi blocco per blocco, qui analizzo TUTTI i blocchi
         Dim LayoutBlockSem As New Dictionary(Of Guid, LayoutBlockParams)
@@ -405,6 +407,7 @@ Public Class LayoutAnalysis
                 oneBlockRow = GetSemBlock(DD, CoreLay, HereFilters, ATOtuners, LayBlock, LayoutSem,
                                      tmpEntsLay, bfAxesPaginatedToGet, BiAxesActivePaginated, bfAxesActiveOneEvidence, bfAxesMoreOneEvidence, bfAxesAggBy,
                                      AxesSizeRecord)
+                BlockSizeRecord(LayBlock.ID) = AxesSizeRecord
 
                 ' 2020-11-05
                 If LayBlock.Position = 0 And maxEntCount > 0 And BiAxesActivePaginated.Count = maxEntCount Then
@@ -424,6 +427,7 @@ Public Class LayoutAnalysis
             If IsNothing(oneBlockRow) Then
                 Return Nothing
             End If
+            BlockSizeRecord(ThisBlock.ID) = AxesSizeRecord
 
             ' 2020-11-05
             If ThisBlock.Position = 0 And BiAxesActivePaginated.Count = maxEntCount Then
@@ -468,6 +472,7 @@ Public Class LayoutAnalysis
             Try
                 ' 20201102
                 bHaveBlockAnalysis = True
+                AxesSizeRecord = BlockSizeRecord(ThisBlockId)
 
                 ' maxEntCount is reused for the dimension count; the block flag above already
                 ' used the earlier value.

@@ -133,6 +133,8 @@ Public Class LayoutAnalysisTests
     Public Sub GetLayoutAnalysisAll_GivesEveryBlockAndTheLayoutRow()
         Dim HereFilters As ClientFilters = Nothing
         Dim Lay = SelectedLayout(HereFilters)
+        ' Month on C002 makes its axis product 36 * 500; C001 keeps its own 3 * 500.
+        Lay.Blocks.Values(1).ReferAIdx = Month
         Dim Rows = LayoutAnalysis.GetLayoutAnalysisAll(DD, Lay, HereFilters, Nothing, Nothing)
         Assert.Equal(3, Rows.Count)
         Assert.Equal(LayoutAnalysisTrafficLight.PossibleData, Rows(Guid.Empty).LayoutBlockTrafficLight)
@@ -142,9 +144,10 @@ Public Class LayoutAnalysisTests
         Assert.Equal("2D: Month, Product [ver.2]", C001Row.CubeDescription)
         Assert.Equal(72 / 18000 * 100, C001Row.SizeSelected, 9)
         Assert.Equal(95, C001Row.Histogram)
+        Assert.Equal(18000 / 1500, C001Row.Ratio, 9)
         Assert.Equal(LayoutAnalysisTrafficLight.Good, C002Row.LayoutBlockTrafficLight)
         Assert.Equal("1D: Customer [ver.1]", C002Row.CubeDescription)
-        Assert.Equal(200 / 1500, C002Row.Ratio, 9)
+        Assert.Equal(200 / 18000, C002Row.Ratio, 9)
     End Sub
 
     <Fact>
