@@ -430,7 +430,7 @@ Public Class LayoutAnalysis
             BlockSizeRecord(ThisBlock.ID) = AxesSizeRecord
 
             ' 2020-11-05
-            If ThisBlock.Position = 0 And BiAxesActivePaginated.Count = maxEntCount Then
+            If ThisBlock.Position = 0 And maxEntCount > 0 And BiAxesActivePaginated.Count = maxEntCount Then
                 oneBlockAnaBlockId = ThisBlock.ID
             End If
 
