@@ -14,7 +14,7 @@ Public Class LayoutAnalysis
         If CoreLay.Blocks.Count = 0 Then
             For Each MyCube In DD.CubesWithVariations
                 For Each Ver In MyCube.Version
-                    Dim CountEntsinView As Integer = 0
+                    Dim EntsInView As New HashSet(Of Integer)
 
                     For Each CubeDim In Ver.Dimensions
                         Dim thisEnt = DD.GetEntity(CubeDim.EntityIdx)
@@ -23,11 +23,11 @@ Public Class LayoutAnalysis
                             Dim thisLayEnt = DD.GetEntity(CoreEntIdx)
 
                             If thisEnt.Idx = thisLayEnt.Idx Then
-                                CountEntsinView += 1
+                                EntsInView.Add(CoreEntIdx)
                             ElseIf thisEnt.Idx = thisLayEnt.IdxOriginal Then
-                                CountEntsinView += 1
+                                EntsInView.Add(CoreEntIdx)
                             ElseIf thisEnt.Idx = thisLayEnt.IdxReplicated Then
-                                CountEntsinView += 1
+                                EntsInView.Add(CoreEntIdx)
                             Else
                                 If thisLayEnt.Tree = 0 Then
                                     Continue For
@@ -36,7 +36,7 @@ Public Class LayoutAnalysis
                                     If thisEnt.Tree = thisLayEnt.Tree Then
                                         For Each CoreEntUpper In thisEnt.MoreAggregate
                                             If CoreEntUpper.Idx = thisLayEnt.Idx Then
-                                                CountEntsinView += 1
+                                                EntsInView.Add(CoreEntIdx)
                                                 WasFound = True
                                                 Exit For
                                             End If
@@ -54,7 +54,7 @@ Public Class LayoutAnalysis
                                         If thisEnt.Tree = thisLayEnt.Tree Then
                                             For Each CoreEntUpper In thisEnt.MoreAggregate
                                                 If CoreEntUpper.Idx = thisLayEnt.Idx Then
-                                                    CountEntsinView += 1
+                                                    EntsInView.Add(CoreEntIdx)
                                                     WasFound = True
                                                     Exit For
                                                 End If
@@ -65,9 +65,9 @@ Public Class LayoutAnalysis
                             End If
                         Next
                     Next
-                    ' The count is of matching dimension and layout-entity pairs, not of
-                    ' distinct layout entities. With no layout entities every cube passes.
-                    If CountEntsinView >= CoreLay.AllEntities.Count Then
+                    ' The count is of distinct layout entities met by some dimension. With no
+                    ' layout entities every cube passes.
+                    If EntsInView.Count >= CoreLay.AllEntities.Count Then
                         LayoutCubes.Add(MyCube)
                         ' Leaves the version loop, so each cube is added at most once.
                         Exit For
