@@ -650,7 +650,7 @@ Public Class LayoutAnalysis
            ByRef EntsSel As List(Of Integer), ByRef EntsChk As List(Of Integer), EntsOne As List(Of Integer), EntsPagToLay As List(Of Integer), EntsPagToSel As List(Of Integer),
            ByRef wSizeLayBlk As Long, Optional ByVal IsDataFlowTarget As Boolean = False) As LayoutBlockParams
 
-        Dim i As Integer
+        Dim bestScore As Integer
         Dim ThisSem As New LayoutBlockParams
         Try
             Dim axLay2sua As List(Of Integer)
@@ -715,7 +715,7 @@ Public Class LayoutAnalysis
             For j = 0 To axLay2sua.Count - 1
                 wSizeLayBlk *= DD.Entities(axLay2sua(j)).CoreEntity.ItemNumber
             Next
-            Dim bestCube As Double = 0.0
+            Dim bestSizeLog As Double = 0.0
             For Ix = 0 To DD.CubesWithVariations.Count - 1
                 If IsNothing(DD.CubesWithVariations(Ix)) Then
                     Continue For
@@ -742,22 +742,22 @@ Public Class LayoutAnalysis
                         ' alone. It only makes the selection pass run without page entities.
                         EntsPagToSel = Nothing
                         SemResult += SetScoreVer(DD, ThisVer, EntsSel, EntsPagToSel, maxEntCount, True, SemCheck, isLogic, EntsChk, EntsOne)
-                        ' i holds the best score so far. A version that beats it replaces the
-                        ' chosen version; one that ties it must also pass the SizeLog test below.
-                        If i = 0 Or SemResult >= i Then
-                            If SemResult > i Then bestCube = 0
-                            i = SemResult
+                        ' bestScore holds the best score so far. A version that beats it replaces
+                        ' the chosen version; one that ties it must also pass the SizeLog test below.
+                        If bestScore = 0 Or SemResult >= bestScore Then
+                            If SemResult > bestScore Then bestSizeLog = 0
+                            bestScore = SemResult
                             ' 20200920
                             If CoreLay.Blocks(BlkKey).AllowChanges Or IsDataFlowTarget Then
-                                If bestCube = 0 Or ThisVer.SizeLog > bestCube Then
-                                    bestCube = ThisVer.SizeLog
+                                If bestSizeLog = 0 Or ThisVer.SizeLog > bestSizeLog Then
+                                    bestSizeLog = ThisVer.SizeLog
                                     ThisSem.CubeVersion = ThisVer
                                     ThisSem.Logic = isLogic
                                     If isLogic = True Then LayoutSem.Logic = True
                                 End If
                             Else
-                                If bestCube = 0 Or ThisVer.SizeLog < bestCube Then
-                                    bestCube = ThisVer.SizeLog
+                                If bestSizeLog = 0 Or ThisVer.SizeLog < bestSizeLog Then
+                                    bestSizeLog = ThisVer.SizeLog
                                     ThisSem.CubeVersion = ThisVer
                                     ThisSem.Logic = isLogic
                                     If isLogic = True Then LayoutSem.Logic = True
