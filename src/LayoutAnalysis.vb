@@ -663,12 +663,11 @@ Public Class LayoutAnalysis
 
             Dim SemResult As Integer = 0
 
-            Dim oneblockbackup As Block = CoreLay.Blocks(BlkKey)
-            Dim blockbackupIC As InfocubeBlock = CType(oneblockbackup, InfocubeBlock)
+            Dim CubeBlock As InfocubeBlock = CType(CoreLay.Blocks(BlkKey), InfocubeBlock)
             ' DetailByIdx goes into the caller's EntsLay, so it stays for later blocks.
             ' DetailBy.Idx below goes only into the local copy.
-            If Not IsNothing(blockbackupIC) AndAlso blockbackupIC.DetailByIdx > 0 AndAlso Not EntsLay.Contains(blockbackupIC.DetailByIdx) Then
-                EntsLay.Add(blockbackupIC.DetailByIdx)
+            If Not IsNothing(CubeBlock) AndAlso CubeBlock.DetailByIdx > 0 AndAlso Not EntsLay.Contains(CubeBlock.DetailByIdx) Then
+                EntsLay.Add(CubeBlock.DetailByIdx)
             End If
             axLay2sua = New List(Of Integer)(EntsLay)
             If Not IsNothing(CoreLay.Blocks(BlkKey).DetailBy) AndAlso CoreLay.Blocks(BlkKey).DetailBy.Idx > 0 Then
@@ -721,9 +720,9 @@ Public Class LayoutAnalysis
                     Continue For
                 End If
                 ' Only the first cube with the block's name is scored.
-                If DD.CubesWithVariations(Ix).Name = blockbackupIC.CubeName Then
+                If DD.CubesWithVariations(Ix).Name = CubeBlock.CubeName Then
                     For Each ThisVer In DD.CubesWithVariations(Ix).Version
-                        ThisSem.CubeName = blockbackupIC.CubeName
+                        ThisSem.CubeName = CubeBlock.CubeName
                         ThisSem.Size = 1
                         ThisSem.SizeSelected = 1
                         Dim SemCheck As Integer = 0
