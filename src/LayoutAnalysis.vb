@@ -163,11 +163,11 @@ Public Class LayoutAnalysis
     Public Shared Function GetLayoutAnalysis(DD As DataDictionary, CoreLay As CoreLayout, HereFilters As ClientFilters, ATOtuners As List(Of Integer), TargetBlock As Block) As LayoutBlockParams
         ' The block goes to GetSem as its data-flow TargetBlock, with ThisBlock Nothing, so the
         ' layout-wide Guid.Empty entry is made. Nothing for a layout with no blocks.
-        Dim tmpOneBlockSem As Dictionary(Of Guid, LayoutBlockParams) = GetSem(DD, CoreLay, HereFilters, ATOtuners, Nothing, TargetBlock)
-        If IsNothing(tmpOneBlockSem) Then
+        Dim LayoutBlockSem As Dictionary(Of Guid, LayoutBlockParams) = GetSem(DD, CoreLay, HereFilters, ATOtuners, Nothing, TargetBlock)
+        If IsNothing(LayoutBlockSem) Then
             Return Nothing
         End If
-        Return tmpOneBlockSem(Guid.Empty)
+        Return LayoutBlockSem(Guid.Empty)
     End Function
 
     ''' <summary>
@@ -176,16 +176,15 @@ Public Class LayoutAnalysis
     ''' the layout has no blocks.
     ''' </summary>
     Public Shared Function GetLayoutAnalysisAll(DD As DataDictionary, CoreLay As CoreLayout, HereFilters As ClientFilters, ATOtuners As List(Of Integer), TargetBlock As Block) As Dictionary(Of Guid, LayoutBlockParams)
-        Dim tmpAllBlockSem As Dictionary(Of Guid, LayoutBlockParams) = GetSem(DD, CoreLay, HereFilters, ATOtuners, Nothing, TargetBlock)
-        Return tmpAllBlockSem
+        Return GetSem(DD, CoreLay, HereFilters, ATOtuners, Nothing, TargetBlock)
     End Function
 
     Public Shared Function GetLayoutAnalysisBlock(DD As DataDictionary, CoreLay As CoreLayout, HereFilters As ClientFilters, ATOtuners As List(Of Integer), ThisBlock As Block) As LayoutBlockParams
-        Dim tmpOneBlockSem As Dictionary(Of Guid, LayoutBlockParams) = GetSem(DD, CoreLay, HereFilters, ATOtuners, ThisBlock)
+        Dim LayoutBlockSem As Dictionary(Of Guid, LayoutBlockParams) = GetSem(DD, CoreLay, HereFilters, ATOtuners, ThisBlock)
         ' Nothing when the layout has no blocks, the block is not an Infocube or its analysis
         ' failed.
-        If Not IsNothing(tmpOneBlockSem) AndAlso tmpOneBlockSem.ContainsKey(ThisBlock.ID) Then
-            Return tmpOneBlockSem(ThisBlock.ID)
+        If Not IsNothing(LayoutBlockSem) AndAlso LayoutBlockSem.ContainsKey(ThisBlock.ID) Then
+            Return LayoutBlockSem(ThisBlock.ID)
         End If
         Return Nothing
     End Function
@@ -217,7 +216,7 @@ Public Class LayoutAnalysis
         Dim i As Integer
         Dim avgSiz1PivAsx As Long
         Dim AxesSizeRecord As Long, AxesItemNr1 As Long, AxesItemNr2 As Long
-        Dim SelectedEntIdx As Integer, paginatedEntIdx As Integer
+        Dim SelectedEntIdx As Integer
 
         Dim MaxCubeIdxSelected As Short
 
@@ -314,8 +313,7 @@ Public Class LayoutAnalysis
         If Not IsNothing(HereFilters.Selections(CoreLay.DatabaseName)) Then
             For EntIdx As Integer = 0 To HereFilters.Selections(CoreLay.DatabaseName).Count - 1
 
-                paginatedEntIdx = HereFilters.Selections(CoreLay.DatabaseName)(EntIdx).EntityIdx
-                SelectedEntIdx = paginatedEntIdx
+                SelectedEntIdx = HereFilters.Selections(CoreLay.DatabaseName)(EntIdx).EntityIdx
                 Dim IsLayEnt As Boolean = tmpEntsLay.Contains(SelectedEntIdx)
 
                 ' A selected entity counts as in the layout when it is a more aggregate level
@@ -397,7 +395,7 @@ Public Class LayoutAnalysis
             ' later blocks.
             For Each LayBlock As Block In CoreLay.Blocks.Values
 
-                Dim oneBlockRow As New LayoutBlockParams
+                Dim oneBlockRow As LayoutBlockParams
                 If LayBlock.DetailByIdx > 0 AndAlso Not tmpEntsLay.Contains(LayBlock.DetailByIdx) Then
                     tmpEntsLay.Add(LayBlock.DetailByIdx)
                     bfAxesPaginatedToGet.Add(LayBlock.DetailByIdx)
@@ -420,7 +418,7 @@ Public Class LayoutAnalysis
 
         Else ' Do Analysis Block
 
-            Dim oneBlockRow As New LayoutBlockParams
+            Dim oneBlockRow As LayoutBlockParams
             oneBlockRow = GetSemBlock(DD, CoreLay, HereFilters, ATOtuners, ThisBlock, LayoutSem,
                                      tmpEntsLay, bfAxesPaginatedToGet, BiAxesActivePaginated, bfAxesActiveOneEvidence, bfAxesMoreOneEvidence, bfAxesAggBy,
                                      AxesSizeRecord)
@@ -449,9 +447,8 @@ Public Class LayoutAnalysis
 
         Dim bHaveBlockAnalysis As Boolean = False
 
-        For Each BlockID In LayoutBlockSem.Keys
-            Dim ThisBlockId = BlockID
-            Dim ThisBlockSem = LayoutBlockSem(BlockID)
+        For Each ThisBlockId In LayoutBlockSem.Keys
+            Dim ThisBlockSem = LayoutBlockSem(ThisBlockId)
             Dim ThisCubeVariants As Cube
 
             ' Analysis | Analysis per blocco
@@ -549,7 +546,7 @@ Public Class LayoutAnalysis
                     ThisBlockSem.LayoutBlockTrafficLight = LayoutAnalysisTrafficLight.FaultInput
                     ThisBlockSem.Message = "Current Selection Is Empty"
                 Else
-                    ThisBlockSem.Histogram = GetSemHistogramValue(ThisBlockSem.SizeSelected)
+                    ThisBlockSem.Histogram = SemHistoValue
                     If ThisBlockSem.Logic Then
                         ThisBlockSem.LayoutBlockTrafficLight = LayoutAnalysisTrafficLight.PossibleData
                     Else
@@ -813,7 +810,7 @@ Public Class LayoutAnalysis
         Dim IdxFnd As Integer
         Dim CubeAsxIdx As New List(Of Integer)
 
-        Dim EntsLstWrk As New List(Of Integer)(EntsLst)
+        Dim EntsLstWrk As List(Of Integer)
         ' With no pages, EntsLstWrk is the caller's list itself, not a copy. Nothing below
         ' changes it in that case.
         If IsNothing(EntsPag) OrElse EntsPag.Count = 0 Then
