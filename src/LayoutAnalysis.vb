@@ -220,7 +220,7 @@ Public Class LayoutAnalysis
 
         Dim MaxCubeIdxSelected As Short
 
-        Dim CheckUseThisBlock As Block, CheckUseThisEnt As Entity
+        Dim CheckUseThisEnt As Entity
         Dim ThisSel As UserSelection
         Dim ThisIdx As Integer
 
@@ -233,8 +233,7 @@ Public Class LayoutAnalysis
         Else
             ' With a target block, the layout entities come from the dimensions of the version
             ' chosen for it as a data-flow target. The four list arguments are the same list.
-            CheckUseThisBlock = TargetBlock
-            GetSemBlock(DD, CoreLay, HereFilters, ATOtuners, CheckUseThisBlock, LayoutSem, tmpEntsLay,
+            GetSemBlock(DD, CoreLay, HereFilters, ATOtuners, TargetBlock, LayoutSem, tmpEntsLay,
                         bfAxesPaginatedToGet, bfAxesToGet, bfAxesToGet, bfAxesToGet, bfAxesToGet,
                         AxesSizeRecord, True)
         End If
